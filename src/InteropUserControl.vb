@@ -335,7 +335,7 @@ Public Class InteropUserControl
             Dim InvokeReturn = MyMethod.Invoke([object], Parameters)
             ReturnString = InvokeReturn.ToString
         Catch ex As Exception
-            Return ex.Message.ToString()
+            Return If(ex.InnerException, ex).Message.ToString()
         End Try
 
         Return ReturnString

@@ -1,0 +1,25 @@
+'The .NET UserControl that the tests, and the example, host inside InteropUserControl.
+Public Class HostedControl
+    Inherits UserControl
+
+    Public Delegate Sub RequestEventHandler(ByRef EventName As String, ByRef EventData As String)
+
+    Public Event Request As RequestEventHandler
+
+    Public Property Caption As String
+
+    Public Function Echo(ByVal First As String, ByVal Second As String) As String
+        Return First & "+" & Second
+    End Function
+
+    'Raises Request and returns the data as the host's handler left it.
+    Public Function Raise(ByVal EventName As String, ByVal EventData As String) As String
+        RaiseEvent Request(EventName, EventData)
+        Return EventData
+    End Function
+
+    Public Function Fail(ByVal Message As String, ByVal Unused As String) As String
+        Throw New InvalidOperationException(Message)
+    End Function
+
+End Class
