@@ -28,10 +28,6 @@ Friend Module ActiveXControlHelpers
     'A COM host raises no Leave, Validating or Validated for an ActiveX control,
     'so the handler runs whenever the control, or any control inside it, loses focus.
     Friend Sub WireUpHandlers(ByVal ctl As Control, ByVal handler As EventHandler)
-        If ctl Is Nothing Then
-            Return
-        End If
-
         AddHandler ctl.LostFocus, handler
         AddHandler ctl.ControlAdded, Sub(sender As Object, e As ControlEventArgs) WireUpHandlers(e.Control, handler)
 
