@@ -244,7 +244,7 @@ Public Class InteropUserControl
             Me.Controls.Add(ctrl)
 
         Catch ex As Exception
-            ex.Message.ToString()
+            Throw
         End Try
     End Sub
 
@@ -284,8 +284,8 @@ Public Class InteropUserControl
 
             If MethodName = "UnLoadControl" Then
 
-                'Get the control instance
-                ctrl = DirectCast(dllAssembly.CreateInstance(dllControlNamespace, True), Control)
+                'Take the loaded control out of the host
+                Me.Controls.Remove(ctrl)
                 dllControlNamespace = dllControlNamespace
                 'Get the type
                 Dim _type As Type = dllAssembly.[GetType](dllControlNamespace, False)
@@ -301,6 +301,7 @@ Public Class InteropUserControl
 
                         eventdelegateReturnType = aevent.EventHandlerType
                         Dim combineMethod As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                        d = System.Delegate.CreateDelegate(eventdelegateReturnType, Me, combineMethod)
 
                         Dim removeMethod As Reflection.MethodInfo = aevent.GetRemoveMethod()
 
@@ -315,7 +316,7 @@ Public Class InteropUserControl
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
         If MyMethod Is Nothing Then
@@ -333,7 +334,7 @@ Public Class InteropUserControl
 
         Try
             Dim InvokeReturn = MyMethod.Invoke([object], Parameters)
-            ReturnString = InvokeReturn.ToString
+            If InvokeReturn IsNot Nothing Then ReturnString = InvokeReturn.ToString
         Catch ex As Exception
             Return If(ex.InnerException, ex).Message.ToString()
         End Try
@@ -372,16 +373,17 @@ Public Class InteropUserControl
 
             For Each methodobj As Reflection.MethodInfo In _Type.GetMethods(Reflection.BindingFlags.DeclaredOnly Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public)
 
-                Dim IsValid As Boolean = True
+                Dim IsValid As Boolean = False
 
                 Dim [paramArray]() As Reflection.ParameterInfo = methodobj.GetParameters
 
                 If [paramArray].Length = 2 Then
+                    IsValid = True
 
                     For Each parameterobj As Reflection.ParameterInfo In [paramArray]
 
-                        If parameterobj.ParameterType.Name.ToLower = "string" Then
-                            IsValid = True
+                        If parameterobj.ParameterType.Name.ToLower <> "string" Then
+                            IsValid = False
                         End If
 
                     Next

@@ -4,7 +4,10 @@ Public Class HostedControl
 
     Public Delegate Sub RequestEventHandler(ByRef EventName As String, ByRef EventData As String)
 
+    Public Delegate Sub NotifyEventHandler(ByRef EventName As String, ByRef EventData As String)
+
     Public Event Request As RequestEventHandler
+    Public Event Notify As NotifyEventHandler
 
     Public Property Caption As String
 
@@ -21,5 +24,14 @@ Public Class HostedControl
     Public Function Fail(ByVal Message As String, ByVal Unused As String) As String
         Throw New InvalidOperationException(Message)
     End Function
+
+    'Not for ExecuteMethod, which hands over two strings.
+    Public Function Pad(ByVal Text As String, ByVal Width As Integer) As String
+        Return Text.PadLeft(Width)
+    End Function
+
+    Public Sub UnLoadControl(ByVal First As String, ByVal Second As String)
+        Caption = "unloaded"
+    End Sub
 
 End Class

@@ -22,6 +22,7 @@ Public Class InteropUserControlTests
         Assert.Equal(HostedType, hosted.GetType().FullName)
         Assert.Equal(DockStyle.Fill, hosted.Dock)
         Assert.Throws(Of FileNotFoundException)(Sub() uc.LoadControl(Path.Combine(Path.GetTempPath(), "missing.dll"), HostedType))
+        Assert.Throws(Of InvalidCastException)(Sub() uc.LoadControl(HostedPath, GetType(InteropUserControlTests).FullName))
     End Sub
 
     <Fact>
@@ -55,11 +56,26 @@ Public Class InteropUserControlTests
     End Sub
 
     <Fact>
+    Public Sub UnLoadControlReleasesTheLoadedControl()
+        Dim uc = LoadedControl()
+        Dim hosted = DirectCast(uc.Controls(0), HostedControl)
+        Dim raised As New List(Of String)
+        AddHandler uc.ControlRaisedEvent, Sub(ByRef EventName As String, ByRef EventData As String) raised.Add(EventName)
+
+        'UnLoadControl returns nothing, which reaches the host as an empty string.
+        Assert.Equal("", uc.ExecuteMethod("UnLoadControl"))
+        Assert.Equal("unloaded", hosted.Caption)
+        Assert.Empty(uc.Controls)
+        hosted.Raise("Changed", "<a/>")
+        Assert.Empty(raised)
+    End Sub
+
+    <Fact>
     Public Sub ListsTypesAndMethodsOfAnAssembly()
         Dim uc As New InteropUserControl()
         Dim missing = Path.Combine(Path.GetTempPath(), "missing.dll")
 
-        Assert.Equal("Echo;Raise;Fail;", uc.GetValidMethods(HostedPath, HostedType))
+        Assert.Equal("Echo;Raise;Fail;UnLoadControl;", uc.GetValidMethods(HostedPath, HostedType))
         Assert.Contains(HostedType & ";", uc.GetValidNamespaces(HostedPath))
         Dim loadError = Assert.ThrowsAny(Of Exception)(Function() Reflection.Assembly.LoadFile(missing)).Message
         Assert.Equal(loadError, uc.GetValidNamespaces(missing))
