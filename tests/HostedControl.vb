@@ -4,6 +4,7 @@ Public Class HostedControl
 
     Public Delegate Sub RequestEventHandler(ByRef EventName As String, ByRef EventData As String)
 
+    'Never raised: a second delegate type, so that unloading must unwire each event with its own.
     Public Delegate Sub NotifyEventHandler(ByRef EventName As String, ByRef EventData As String)
 
     Public Event Request As RequestEventHandler
