@@ -125,8 +125,7 @@ Public Class InteropUserControl
         If m.Msg = ActiveXControlHelpers.WM_SETFOCUS Then
             OnEnter(New EventArgs)
         ElseIf m.Msg = ActiveXControlHelpers.WM_PARENTNOTIFY Then
-            Dim hiword = m.WParam
-            If hiword.ToInt32 = ActiveXControlHelpers.WM_LBUTTONDOWN OrElse m.WParam.ToInt32 = ActiveXControlHelpers.WM_RBUTTONDOWN Then
+            If m.WParam.ToInt32 = ActiveXControlHelpers.WM_LBUTTONDOWN OrElse m.WParam.ToInt32 = ActiveXControlHelpers.WM_RBUTTONDOWN Then
                 ' We don't want to give back the focus if we already have it.
                 If Not ContainsFocus Then
                     OnEnter(New EventArgs)
@@ -218,23 +217,18 @@ Public Class InteropUserControl
             ' This is an array containing the events for the control
             Dim AllEvents As System.Reflection.EventInfo() = _type.GetEvents()
 
-            Dim eventdelegateReturnType As Type
             Dim aevent As Reflection.EventInfo
             For Each aevent In AllEvents
 
                 If aevent.EventHandlerType.FullName.Contains("+") Then
 
-                    eventdelegateReturnType = aevent.EventHandlerType
                     Dim combineMethod As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                    d = System.Delegate.CreateDelegate(eventdelegateReturnType, Me, combineMethod)
+                    d = System.Delegate.CreateDelegate(aevent.EventHandlerType, Me, combineMethod)
 
 
                     Dim addMethod As Reflection.MethodInfo = aevent.GetAddMethod()
 
-                    Dim p(0) As Object
-                    p(0) = d
-
-                    addMethod.Invoke(ctrl, p)
+                    addMethod.Invoke(ctrl, New Object() {d})
 
 
                 End If
@@ -286,29 +280,23 @@ Public Class InteropUserControl
 
                 'Take the loaded control out of the host
                 Me.Controls.Remove(ctrl)
-                dllControlNamespace = dllControlNamespace
                 'Get the type
                 Dim _type As Type = dllAssembly.[GetType](dllControlNamespace, False)
 
                 ' This is an array containing the events for the control
                 Dim AllEvents As System.Reflection.EventInfo() = _type.GetEvents()
 
-                Dim eventdelegateReturnType As Type
                 Dim aevent As Reflection.EventInfo
                 For Each aevent In AllEvents
 
                     If aevent.EventHandlerType.FullName.Contains("+") Then
 
-                        eventdelegateReturnType = aevent.EventHandlerType
                         Dim combineMethod As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                        d = System.Delegate.CreateDelegate(eventdelegateReturnType, Me, combineMethod)
+                        d = System.Delegate.CreateDelegate(aevent.EventHandlerType, Me, combineMethod)
 
                         Dim removeMethod As Reflection.MethodInfo = aevent.GetRemoveMethod()
 
-                        Dim p(0) As Object
-                        p(0) = d
-
-                        removeMethod.Invoke(ctrl, p)
+                        removeMethod.Invoke(ctrl, New Object() {d})
 
                     End If
                 Next
@@ -326,17 +314,15 @@ Public Class InteropUserControl
 
 
 
-        Dim [object] As Control = ctrl
-
         'Add our method parameters to our array.
 
         Parameters = New Object(1) {ParamString1, ParamString2}
 
         Try
-            Dim InvokeReturn = MyMethod.Invoke([object], Parameters)
+            Dim InvokeReturn = MyMethod.Invoke(ctrl, Parameters)
             If InvokeReturn IsNot Nothing Then ReturnString = InvokeReturn.ToString
         Catch ex As Exception
-            Return If(ex.InnerException, ex).Message.ToString()
+            Return If(ex.InnerException, ex).Message
         End Try
 
         Return ReturnString
