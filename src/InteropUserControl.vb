@@ -174,11 +174,11 @@ Public Class InteropUserControl
 
         If CausesValidation Then
             ' Give the contained control's validation routines a chance to run.
-            Dim te = New System.ComponentModel.CancelEventArgs()
+            Dim cancelArgs = New System.ComponentModel.CancelEventArgs()
 
-            OnValidating(te)
+            OnValidating(cancelArgs)
 
-            If te.Cancel AndAlso ActiveControl IsNot Nothing Then
+            If cancelArgs.Cancel AndAlso ActiveControl IsNot Nothing Then
                 ActiveControl.Focus()
             Else
                 OnValidated(e)
@@ -198,7 +198,7 @@ Public Class InteropUserControl
     Public BELMEVELEvent As String
     Public BELMEVELEventData As String
 
-    Dim d As System.Delegate
+    Dim handlerDelegate As System.Delegate
 
     <Microsoft.InteropFormTools.InteropFormMethodAttribute()> _
     Public Sub LoadControl(ByVal ControlPath As String, ByVal ControlNamespace As String)
@@ -222,13 +222,13 @@ Public Class InteropUserControl
 
                 If aevent.EventHandlerType.FullName.Contains("+") Then
 
-                    Dim combineMethod As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                    d = System.Delegate.CreateDelegate(aevent.EventHandlerType, Me, combineMethod)
+                    Dim mainHandlerMethod As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                    handlerDelegate = System.Delegate.CreateDelegate(aevent.EventHandlerType, Me, mainHandlerMethod)
 
 
                     Dim addMethod As Reflection.MethodInfo = aevent.GetAddMethod()
 
-                    addMethod.Invoke(ctrl, New Object() {d})
+                    addMethod.Invoke(ctrl, New Object() {handlerDelegate})
 
 
                 End If
@@ -291,12 +291,12 @@ Public Class InteropUserControl
 
                     If aevent.EventHandlerType.FullName.Contains("+") Then
 
-                        Dim combineMethod As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
-                        d = System.Delegate.CreateDelegate(aevent.EventHandlerType, Me, combineMethod)
+                        Dim mainHandlerMethod As Reflection.MethodInfo = GetType(InteropUserControl).GetMethod("MainHandler", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                        handlerDelegate = System.Delegate.CreateDelegate(aevent.EventHandlerType, Me, mainHandlerMethod)
 
                         Dim removeMethod As Reflection.MethodInfo = aevent.GetRemoveMethod()
 
-                        removeMethod.Invoke(ctrl, New Object() {d})
+                        removeMethod.Invoke(ctrl, New Object() {handlerDelegate})
 
                     End If
                 Next
@@ -361,12 +361,12 @@ Public Class InteropUserControl
 
                 Dim IsValid As Boolean = False
 
-                Dim [paramArray]() As Reflection.ParameterInfo = methodobj.GetParameters
+                Dim parameters() As Reflection.ParameterInfo = methodobj.GetParameters
 
-                If [paramArray].Length = 2 Then
+                If parameters.Length = 2 Then
                     IsValid = True
 
-                    For Each parameterobj As Reflection.ParameterInfo In [paramArray]
+                    For Each parameterobj As Reflection.ParameterInfo In parameters
 
                         If parameterobj.ParameterType.Name.ToLower <> "string" Then
                             IsValid = False
@@ -388,12 +388,12 @@ Public Class InteropUserControl
 
             Next
 
-            Dim _BaseTypName As Type = _Type.BaseType
+            Dim baseType As Type = _Type.BaseType
 
-            If _BaseTypName IsNot Nothing Then
+            If baseType IsNot Nothing Then
 
-                If Not _BaseTypName.Name.ToLower.StartsWith("usercontrol") Then
-                    GetMethods(_BaseTypName, ReturnString)
+                If Not baseType.Name.ToLower.StartsWith("usercontrol") Then
+                    GetMethods(baseType, ReturnString)
                 End If
 
             End If
