@@ -57,7 +57,7 @@ Public Class InteropUserControl
 
 #End Region
 
-#Region " Events "
+#Region " Properties "
 
     Public Overloads Property Visible() As Boolean
         Get
